@@ -125,6 +125,14 @@ Partial Public NotInheritable Class B9020
 
 #Region "【表单事件对象定义】"
 
+    Private Sub B9020_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As boUIExt.FormCreationParams, ByRef BubbleEvent As Boolean)
+        If Not BeforeAction Then
+            ioExGridTree_Properties = New System.ExGridTree(ioAtx1_Properties, "属性")
+            ioMtx1_AdvanceRule.CanAddRow = True
+            ioMtx1_AdvanceRule.CanDeleteRow = True
+        End If
+    End Sub
+
     Private Sub B9020_On_Form_ModeChange(ByVal BeforeAction As Boolean, ByVal Mode As boUIExt.BoFormMode, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_ModeChange
         If Not BeforeAction Then
             Select Case Mode

@@ -1,0 +1,13 @@
+create table [@B9010] (Code nvarchar(50) primary key, Name nvarchar(100), U_Server nvarchar(100), U_CompanyDB nvarchar(100), U_DbUser nvarchar(100), U_DbPassword nvarchar(254), U_ProxyAddr nvarchar(254), U_ProxyPool nvarchar(100));
+create table [@B9020] (Code nvarchar(50) primary key, Name nvarchar(100), Object nvarchar(20), U_Status nvarchar(1), U_SrcConnCode nvarchar(50), U_ObjCode nvarchar(50), U_ObjName nvarchar(100), U_MainTable nvarchar(50), U_EnKeys nvarchar(254), U_AdvanceRule nvarchar(1));
+create table [@B9021] (Code nvarchar(50), LineId int, Object nvarchar(20), U_LineKey nvarchar(50), U_TrgtConnType nvarchar(1), U_TrgtConnCode nvarchar(50), U_Add nvarchar(1), U_Update nvarchar(1), U_EnAddSQL nvarchar(1), U_AddSQL ntext, U_EnUpdateSQL nvarchar(1), U_UpdateSQL ntext, U_UpSyncTime datetime);
+create table [@B9022] (Code nvarchar(50), LineId int, Object nvarchar(20), U_NodeKey nvarchar(50), U_FNodeKey nvarchar(50), U_Name nvarchar(100), U_Type nvarchar(50), U_XPath nvarchar(254), U_MetaData nvarchar(1));
+create table [@B9023] (Code nvarchar(50), LineId int, Object nvarchar(20), U_LineKey nvarchar(50), U_Action nvarchar(1), U_NodeKey nvarchar(50), U_Select nvarchar(1));
+create table [@B9030] (Code nvarchar(50) primary key, Name nvarchar(100), Object nvarchar(20));
+create table [@B9031] (Code nvarchar(50), LineId int, Object nvarchar(20), U_Code nvarchar(50), U_Status nvarchar(1));
+create table [@B9040] (Code nvarchar(50) primary key, Name nvarchar(100), Object nvarchar(20), U_Status nvarchar(1));
+create table [@B9041] (Code nvarchar(50), LineId int, Object nvarchar(20), U_TplCode nvarchar(50), U_Status nvarchar(1));
+create table [@B9050] (Code nvarchar(50) primary key, Name nvarchar(100), Object nvarchar(20), U_Status nvarchar(1), U_TransType nvarchar(10), U_TrgtConnType nvarchar(1), U_SrcConnCode nvarchar(50), U_TrgtConnCode nvarchar(50), U_SrcCardCode nvarchar(50), U_TrgtCardCode nvarchar(50), U_TrgtLocCode nvarchar(50), U_TrgtBinCode nvarchar(50), U_CusFilter nvarchar(1), U_FilterSQL ntext, U_SrcObjCode nvarchar(20), U_TrgtObjCode nvarchar(20));
+create table [$B9010] (Id integer primary key autoincrement, TempType nvarchar(20), TempCode nvarchar(50), TempLine int, ObjCode nvarchar(50), SrcConnCode nvarchar(50), TrgtConnCode nvarchar(50), EnKeyVals nvarchar(254), Action nvarchar(1), CreateTime datetime, SyncTime datetime, Result int default 0, FailedCount int default 0, LastErrorCode int, LastErrorMessage nvarchar(254));
+create table [$B9020] (Id integer primary key autoincrement, ObjType nvarchar(20), EnKeyVals nvarchar(254), Action nvarchar(1), ActionTime datetime);
+create table [$B9021] (Id int, TempCode nvarchar(50), TempLine int);
