@@ -218,9 +218,9 @@ Namespace StandIn
             End If
             Dim loEvent As New ItemEvent With {.ColUID = lsCol, .Row = lnRow, .ItemChanged = GetValue(loItem, lsCol, lnRow) <> lsValue}
             Raise2(loItem, "ComboSelect", loEvent, Function()
-                                                         SetValue(loForm, loItem, lsCol, lnRow, lsValue)
-                                                         Return True
-                                                     End Function)
+                                                       SetValue(loForm, loItem, lsCol, lnRow, lsValue)
+                                                       Return True
+                                                   End Function)
         End Sub
 
         Friend Shared Sub Press(loForm As Form, loItem As Item, lsCol As String, lnRow As Integer)
@@ -323,17 +323,18 @@ Namespace StandIn
         End Function
 
         Private Shared Sub Sort(loMatrix As Matrix, lsCol As String)
-            Raise2(loMatrix, "Sort", New ItemEvent With {.ColUID = lsCol}, Function()
-                                                                               Dim loKey = Function(r As Dictionary(Of String, String)) As IComparable
-                                                                                               Dim lsValue = If(r.GetValueOrDefault(lsCol), "")
-                                                                                               Return If(IsNumeric(lsValue), CType(CDbl(lsValue), IComparable), lsValue)
-                                                                                           End Function
-                                                                               Dim loSorted = If(isSortKey = lsCol, loMatrix.Rows.OrderByDescending(loKey), loMatrix.Rows.OrderBy(loKey)).ToList()
-                                                                               isSortKey = If(isSortKey = lsCol, Nothing, lsCol)
-                                                                               loMatrix.Rows.Clear()
-                                                                               loMatrix.Rows.AddRange(loSorted)
-                                                                               Return True
-                                                                           End Function)
+            Dim loKey = Function(r As Dictionary(Of String, String)) As IComparable
+                            Dim lsValue = If(r.GetValueOrDefault(lsCol), "")
+                            Return If(IsNumeric(lsValue), CType(CDbl(lsValue), IComparable), lsValue)
+                        End Function
+            Raise2(loMatrix, "Sort", New ItemEvent With {.ColUID = lsCol},
+                   Function()
+                       Dim loSorted = If(isSortKey = lsCol, loMatrix.Rows.OrderByDescending(loKey), loMatrix.Rows.OrderBy(loKey)).ToList()
+                       isSortKey = If(isSortKey = lsCol, Nothing, lsCol)
+                       loMatrix.Rows.Clear()
+                       loMatrix.Rows.AddRange(loSorted)
+                       Return True
+                   End Function)
         End Sub
 
         ''' <summary>Opens a CFL with the typed filter, lists it and picks the rows whose Code is given.</summary>
@@ -401,7 +402,7 @@ Namespace StandIn
         End Sub
 
         Public Shared Sub Show(loForm As Form)
-            Print(String.Format("form {0} mode={1} pane={2}", loForm.UniqueID, loForm.imMode, loForm.PaneLevel))
+            Print(String.Format("form {0} mode={1} pane={2} frozen={3} hint={4}", loForm.UniqueID, loForm.imMode, loForm.PaneLevel, loForm.FreezeCount, loForm.HintText))
             For Each loItem In loForm.Items
                 Dim lsState = If(loItem.Visible, "", " hidden") & If(loItem.Editable, "", " readonly") & If(loItem.Caption = "", "", " caption=" & loItem.Caption)
                 If TypeOf loItem Is Matrix Then

@@ -24,12 +24,6 @@ Namespace StandIn
             Next
         End Sub
 
-        Public Shared ReadOnly Property CompanyConnectionString As String
-            Get
-                Return ConnectionString(CompanyDB)
-            End Get
-        End Property
-
         Public Shared Function ConnectionString(lsDatabase As String) As String
             Return String.Format("server=127.0.0.1,{0}; database={1}; uid=sa; pwd=standin;", SqlPort, lsDatabase)
         End Function
