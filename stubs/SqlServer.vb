@@ -84,7 +84,7 @@ Namespace StandIn
                         WriteMessage(loStream, loOut.ToArray())
                     Loop
                 End Using
-            Catch ex As IOException
+            Catch ex As Exception
             Finally
                 loDb?.Dispose()
             End Try
