@@ -177,18 +177,14 @@ Namespace boUIExt
         ''' <summary>Raises a form event; False when a handler cancelled it or threw (shown on the status bar).</summary>
         Friend Function Fire(lsKind As String, lbBefore As Boolean, Optional lnMode As BoFormMode = 0) As Boolean
             Dim lbBubble = True
-            Try
-                Select Case lsKind
-                    Case "Init" : RaiseEvent On_Form_InitializeComponent()
-                    Case "Create" : RaiseEvent On_Form_Create(lbBefore, New FormCreationParams, lbBubble)
-                    Case "ModeChange" : RaiseEvent On_Form_ModeChange(lbBefore, lnMode, lbBubble)
-                    Case "DataLoad" : RaiseEvent On_FormData_Load(New BusinessObjectInfo With {.BeforeAction = lbBefore}, lbBubble)
-                End Select
-            Catch ex As Exception
-                Host.ShowError(ex)
-                Return False
-            End Try
-            Return lbBubble
+            Return Host.Guard(Sub()
+                                  Select Case lsKind
+                                      Case "Init" : RaiseEvent On_Form_InitializeComponent()
+                                      Case "Create" : RaiseEvent On_Form_Create(lbBefore, New FormCreationParams, lbBubble)
+                                      Case "ModeChange" : RaiseEvent On_Form_ModeChange(lbBefore, lnMode, lbBubble)
+                                      Case "DataLoad" : RaiseEvent On_FormData_Load(New BusinessObjectInfo With {.BeforeAction = lbBefore}, lbBubble)
+                                  End Select
+                              End Sub) AndAlso lbBubble
         End Function
     End Class
 

@@ -59,6 +59,17 @@ Namespace StandIn
             Print(StatusBar)
         End Sub
 
+        ''' <summary>Runs a handler; an exception is shown on the status bar and cancels (False).</summary>
+        Friend Shared Function Guard(loRaise As Action) As Boolean
+            Try
+                loRaise()
+                Return True
+            Catch ex As Exception
+                ShowError(ex)
+                Return False
+            End Try
+        End Function
+
         Public Shared Sub ShowError(ex As Exception)
             If TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing Then ex = ex.InnerException
             Message("Error", ex.Message)

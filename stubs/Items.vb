@@ -127,30 +127,22 @@ Namespace boUIExt
         Friend Function Raise(lsKind As String, loEvent As ItemEvent) As Boolean
             Dim lbBubble = True
             loEvent.ItemUID = UniqueID
-            Try
-                Select Case lsKind
-                    Case "Pressed" : RaiseEvent On_Pressed(Form.UniqueID, loEvent, lbBubble)
-                    Case "ComboSelect" : RaiseEvent On_ComboSelect(Form.UniqueID, loEvent, lbBubble)
-                    Case "DoubleClick" : RaiseEvent On_DoubleClick(Form.UniqueID, loEvent, lbBubble)
-                    Case "Sort" : RaiseEvent On_Sort(Form.UniqueID, loEvent, lbBubble)
-                    Case "ChooseFromList" : RaiseEvent On_ChooseFromList(Form.UniqueID, loEvent, lbBubble)
-                End Select
-            Catch ex As Exception
-                Host.ShowError(ex)
-                Return False
-            End Try
+            If Not Host.Guard(Sub()
+                                  Select Case lsKind
+                                      Case "Pressed" : RaiseEvent On_Pressed(Form.UniqueID, loEvent, lbBubble)
+                                      Case "ComboSelect" : RaiseEvent On_ComboSelect(Form.UniqueID, loEvent, lbBubble)
+                                      Case "DoubleClick" : RaiseEvent On_DoubleClick(Form.UniqueID, loEvent, lbBubble)
+                                      Case "Sort" : RaiseEvent On_Sort(Form.UniqueID, loEvent, lbBubble)
+                                      Case "ChooseFromList" : RaiseEvent On_ChooseFromList(Form.UniqueID, loEvent, lbBubble)
+                                  End Select
+                              End Sub) Then Return False
             If Not lbBubble Then Host.Print("[cancelled] " & lsKind & " " & UniqueID)
             Return lbBubble
         End Function
 
         Friend Function RaiseRowAdd(lbBefore As Boolean, lnStart As Integer, lnCount As Integer) As Boolean
             Dim lbBubble = True
-            Try
-                RaiseEvent On_RowAdd(lbBefore, Form.UniqueID, UniqueID, lnStart, lnCount, lbBubble)
-            Catch ex As Exception
-                Host.ShowError(ex)
-                Return False
-            End Try
+            If Not Host.Guard(Sub() RaiseEvent On_RowAdd(lbBefore, Form.UniqueID, UniqueID, lnStart, lnCount, lbBubble)) Then Return False
             If Not lbBubble Then Host.Print("[cancelled] RowAdd " & UniqueID)
             Return lbBubble
         End Function

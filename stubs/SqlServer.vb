@@ -142,21 +142,12 @@ Namespace StandIn
                 Dim lnType = loMsg(p)
                 Dim loValue As Object = DBNull.Value
                 Select Case lnType
-                    Case &H26, &H68, &H6D
+                    Case &H26
                         Dim lnLen = loMsg(p + 2)
                         p += 3
-                        If lnLen > 0 Then
-                            Select Case True
-                                Case lnType = &H6D AndAlso lnLen = 8 : loValue = BitConverter.ToDouble(loMsg, p)
-                                Case lnType = &H6D : loValue = CDbl(BitConverter.ToSingle(loMsg, p))
-                                Case lnLen = 1 : loValue = CLng(loMsg(p))
-                                Case lnLen = 2 : loValue = CLng(BitConverter.ToInt16(loMsg, p))
-                                Case lnLen = 4 : loValue = CLng(BitConverter.ToInt32(loMsg, p))
-                                Case Else : loValue = BitConverter.ToInt64(loMsg, p)
-                            End Select
-                        End If
+                        If lnLen > 0 Then loValue = If(lnLen = 4, CLng(BitConverter.ToInt32(loMsg, p)), BitConverter.ToInt64(loMsg, p))
                         p += lnLen
-                    Case &HE7, &HEF, &HA7, &HAF
+                    Case &HE7
                         Dim lnMax = BitConverter.ToUInt16(loMsg, p + 1)
                         p += 8
                         Dim loText As New MemoryStream
@@ -177,9 +168,7 @@ Namespace StandIn
                             lbNull = lnLen = &HFFFF
                             If Not lbNull Then loText.Write(loMsg, p, lnLen) : p += lnLen
                         End If
-                        If Not lbNull Then
-                            loValue = If(lnType = &HE7 OrElse lnType = &HEF, Encoding.Unicode.GetString(loText.ToArray()), Encoding.UTF8.GetString(loText.ToArray()))
-                        End If
+                        If Not lbNull Then loValue = Encoding.Unicode.GetString(loText.ToArray())
                     Case Else
                         Throw New NotSupportedException("parameter type " & lnType)
                 End Select
