@@ -536,6 +536,8 @@ Partial Public NotInheritable Class B9020
     Private Sub ioMtx1_AdvanceRule_On_ChooseFromList(ByVal FormUID As String, ByVal pVal As boUIExt.ChooseFromListEvent, ByRef BubbleEvent As Boolean) Handles ioMtx1_AdvanceRule.On_ChooseFromList
         ' C2 picks its list by the row's type, B9030 for type "2" and B9010 otherwise.
         If pVal.BeforeAction AndAlso pVal.SelectedForm Is Nothing AndAlso pVal.ColUID = "C2" Then
+            ioDbds_B9021.Offset = pVal.Row - 1
+            ioMtx1_AdvanceRule.GetLineData(pVal.Row)
             If ioDbds_B9021.GetValue("U_TrgtConnType", pVal.Row - 1) = "2" Then
                 pVal.ChooseFromList.Code = "B9030"
             Else

@@ -191,7 +191,7 @@ Namespace StandIn
         End Sub
 
         ''' <summary>An edit of data bound to a DB data source turns OK mode into Update mode.</summary>
-        Private Shared Sub Touched(loForm As Form, loBinding As Binding)
+        Friend Shared Sub Touched(loForm As Form, loBinding As Binding)
             If loForm.imMode = BoFormMode.fm_OK_MODE AndAlso (loBinding.Table <> "" OrElse TypeOf loBinding Is Matrix) Then SetMode(loForm, BoFormMode.fm_UPDATE_MODE)
         End Sub
 
@@ -334,9 +334,10 @@ Namespace StandIn
         End Function
 
         Private Shared Sub Sort(loMatrix As Matrix, lsCol As String)
+            Dim lbNumeric = loMatrix.Rows.All(Function(r) IsNumeric(r.GetValueOrDefault(lsCol)))
             Dim loKey = Function(r As Dictionary(Of String, String)) As IComparable
                             Dim lsValue = If(r.GetValueOrDefault(lsCol), "")
-                            Return If(IsNumeric(lsValue), CType(CDbl(lsValue), IComparable), lsValue)
+                            Return If(lbNumeric, CType(CDbl(lsValue), IComparable), lsValue)
                         End Function
             Raise2(loMatrix, "Sort", New ItemEvent With {.ColUID = lsCol},
                    Function()

@@ -344,7 +344,7 @@ Namespace boUIExt
             Return If(SelectedRow > lnStart, SelectedRow, -1)
         End Function
 
-        ''' <summary>Moves the selected row one place and renumbers the given field in row order.</summary>
+        ''' <summary>Moves the selected row one place and renumbers the given field in row order, an edit of the form's data.</summary>
         Public Sub MoveSelectedRow(lnType As BoMatrixSelectedRowMoveType, lsField As String)
             Dim lnTo = If(lnType = BoMatrixSelectedRowMoveType.mrmt_Up, SelectedRow - 1, SelectedRow + 1)
             If SelectedRow < 1 OrElse lnTo < 1 OrElse lnTo > Rows.Count Then Return
@@ -356,6 +356,7 @@ Namespace boUIExt
             For i = 0 To Rows.Count - 1
                 If loCol IsNot Nothing Then Rows(i)(loCol.UniqueID) = CStr(i + 1)
             Next
+            Host.Touched(Form, Me)
         End Sub
     End Class
 

@@ -62,8 +62,9 @@ Public Class SyncDataTests
     <Fact>
     Public Sub J14_SortKeepsTheDataTableInStep()
         Fixture()
+        Sql("SRC1", "insert into [$B9020] (ObjType, EnKeyVals, Action, ActionTime) values ('2', '100', 'A', getdate()), ('2', '20', 'A', getdate())")
         Run("open B9021", "type Edt1 2", "press Btn1", "sort Mtx1 C2", "sort Mtx1 C2")
-        Assert.Equal({"C3", "C2", "C1"}, Enumerable.Range(0, 3).Select(Function(r) Form.DataTables("SyncData").GetValueStr("Code", r)))
+        Assert.Equal({"C3", "C2", "C1", "20", "100"}, Enumerable.Range(0, 5).Select(Function(r) Form.DataTables("SyncData").GetValueStr("Code", r)))
         Assert.Equal("3", Form.DataTables("SyncData").GetValueStr("ObjLogId", 0))
     End Sub
 

@@ -67,8 +67,8 @@ Public Class TemplateTests
         Assert.Equal("1B,2C,3A", loOrder())
         Run("type Mtx1 C1 3 """"", "press Btn2")
         Assert.Equal("1B,2C,3", loOrder())
-        Run("press 1")
-        Assert.Equal({"1B", "2C", "3"}, Column(Settings.CompanyDB, "select LineId || U_TplCode from [@B9041] order by LineId"))
+        Run("type Edt1 T1", "press 1", "menu 1281", "type Edt1 T1", "press 1", "select Mtx1 1", "press Btn2", "press 1")
+        Assert.Equal({"1C", "2B", "3"}, Column(Settings.CompanyDB, "select LineId || U_TplCode from [@B9041] order by LineId"))
     End Sub
 
     <Fact>
