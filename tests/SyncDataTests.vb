@@ -14,7 +14,7 @@ Public Class SyncDataTests
         Sql("OTHER1", "insert into [$B9020] (ObjType, EnKeyVals, Action, ActionTime) values ('2', 'X1', 'A', getdate())")
         Run("open B9030", "type Edt1 G1", "menu 1292", "cfl Mtx1 C1 1 """" TGT", "press 1", "close")
         Run("open B9020", "cfl Edt5 """" 2", "cfl Edt3 """" SRC", "cfl Edt20 """" TGT", "type Edte5 """ & lsLineSql & """", "press Chx4", "menu 1292",
-            "choose Mtx1 C1 2 2", "press Chx4", "press Chx4", "cfl Mtx1 C2 2 """" G1", "type Mtx1 C3 2 N", "type Mtx1 C5 2 Y", "press 1", "close")
+            "choose Mtx1 C1 2 2", "cfl Mtx1 C2 2 """" G1", "type Mtx1 C3 2 N", "type Mtx1 C5 2 Y", "press 1", "close")
     End Sub
 
     Private Function Listed() As List(Of String)
