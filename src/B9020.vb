@@ -546,9 +546,8 @@ Partial Public NotInheritable Class B9020
         End If
 
         If Not pVal.BeforeAction AndAlso pVal.AffectsRowCount > 0 AndAlso pVal.ColUID = "C2" Then
-            Dim lsTrgtConnType As String = ioDbds_B9021.GetValue("U_TrgtConnType", pVal.Row - 1)
-
             ioMtx1_AdvanceRule.FlushToDataSource()
+            Dim lsTrgtConnType As String = ioDbds_B9021.GetValue("U_TrgtConnType", pVal.Row - 1)
             ' After a multi-select CFL the rows after the first inherit the picked row's target
             ' type. For example, FirstAffectRow 2 with 3 rows updates rows 3 and 4.
             For loIdx As Integer = pVal.FirstAffectRow + 1 To pVal.FirstAffectRow + pVal.AffectsRowCount - 1
