@@ -1,7 +1,7 @@
 Imports StandIn
 Imports Xunit
 
-''' <summary>B9021 sync data and B9022 sync records: J11 to J18.</summary>
+''' <summary>B9021 sync data and B9022 sync records.</summary>
 Public Class SyncDataTests
     Inherits HostTest
 
@@ -22,7 +22,7 @@ Public Class SyncDataTests
     End Function
 
     <Fact>
-    Public Sub J11_OpensWithSyncTypeAdd()
+    Public Sub OpensWithSyncTypeAdd()
         Run("open B9021")
         Assert.Equal(boUIExt.BoFormMode.fm_OK_MODE, Form.Mode)
         Assert.Equal("1", Uds("SyncType"))
@@ -30,7 +30,7 @@ Public Class SyncDataTests
     End Sub
 
     <Fact>
-    Public Sub J12_LoadListsUnmarkedLogRowsOfTheObjectAndAction()
+    Public Sub LoadListsUnmarkedLogRowsOfTheObjectAndAction()
         Fixture()
         Run("open B9021", "press Btn1")
         Assert.Equal("[Warning] 请先选择需要同步的对象", Status())
@@ -44,14 +44,14 @@ Public Class SyncDataTests
     End Sub
 
     <Fact>
-    Public Sub J12_LineSqlDeletesFromTheResult()
+    Public Sub LineSqlDeletesFromTheResult()
         Fixture("delete t10 from #Result t10 inner join [$B9020] t11 on t10.Id = t11.Id where t11.EnKeyVals = 'C2'")
         Run("open B9021", "type Edt1 2", "press Btn1")
         Assert.Equal({"C1/TGT", "C3/TGT"}, Listed())
     End Sub
 
     <Fact>
-    Public Sub J13_HeaderDoubleClickTicksOrUnticksAll()
+    Public Sub HeaderDoubleClickTicksOrUnticksAll()
         Fixture()
         Run("open B9021", "type Edt1 2", "press Btn1", "dbl Mtx1 C1 0")
         Assert.Equal({"Y", "Y", "Y"}, Enumerable.Range(1, 3).Select(Function(r) Matrix().GetValue("C1", r)))
@@ -60,7 +60,7 @@ Public Class SyncDataTests
     End Sub
 
     <Fact>
-    Public Sub J14_SortKeepsTheDataTableInStep()
+    Public Sub SortKeepsTheDataTableInStep()
         Fixture()
         Sql("SRC1", "insert into [$B9020] (ObjType, EnKeyVals, Action, ActionTime) values ('2', '100', 'A', getdate()), ('2', '20', 'A', getdate())")
         Run("open B9021", "type Edt1 2", "press Btn1", "sort Mtx1 C2", "sort Mtx1 C2")
@@ -69,7 +69,7 @@ Public Class SyncDataTests
     End Sub
 
     <Fact>
-    Public Sub J15_AddToSyncTaskQueuesAndMarksTickedRows()
+    Public Sub AddToSyncTaskQueuesAndMarksTickedRows()
         Fixture()
         Run("open B9021", "type Edt1 2", "press Btn1", "press Btn2")
         Assert.Equal("[Error] 没有选中行", Status())
@@ -82,14 +82,14 @@ Public Class SyncDataTests
     End Sub
 
     <Fact>
-    Public Sub J16_RecordsOpenWithAllBoxesAndToday()
+    Public Sub RecordsOpenWithAllBoxesAndToday()
         Run("open B9022")
         Dim lsToday = Today.ToString("yyyyMMdd")
         Assert.Equal({"Y", "Y", "Y", "Y", lsToday, lsToday}, {"Success", "Failure", "Add", "Update", "DateFrom", "DateTo"}.Select(Function(u) Uds(u)))
     End Sub
 
     <Fact>
-    Public Sub J17_SearchFiltersAndColoursTheResult()
+    Public Sub SearchFiltersAndColoursTheResult()
         Fixture()
         Run("open B9021", "type Edt1 2", "press Btn1", "dbl Mtx1 C1 0", "press Btn2", "close")
         Sql(Settings.CompanyDB, "insert into [$B9010] (TempType, TempCode, TempLine, EnKeyVals, Action, CreateTime) values ('B9050', 'X', 1, 'U1', 'U', getdate()), ('B9020', '2', 1, 'OLD', 'A', '2000-01-01 10:00:00')")
@@ -119,7 +119,7 @@ Public Class SyncDataTests
     End Sub
 
     <Fact>
-    Public Sub J18_TemplateTypeEmptiesCodeAndPicksTheList()
+    Public Sub TemplateTypeEmptiesCodeAndPicksTheList()
         Run("open B9022", "cfl Edt1 """"")
         Assert.Contains("list B9020", Printed.ToString())
         Run("type Edt1 T", "type Edt4 N", "choose Cbx1 B9050", "cfl Edt1 """"")

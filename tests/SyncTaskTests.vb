@@ -1,7 +1,7 @@
 Imports StandIn
 Imports Xunit
 
-''' <summary>B9020 sync task: J1 to J10.</summary>
+''' <summary>B9020 sync task.</summary>
 Public Class SyncTaskTests
     Inherits HostTest
 
@@ -33,7 +33,7 @@ Public Class SyncTaskTests
     End Function
 
     <Fact>
-    Public Sub J1_OpensInAddModeWithOneTargetLine()
+    Public Sub OpensInAddModeWithOneTargetLine()
         Run("open B9020")
         Assert.Equal(boUIExt.BoFormMode.fm_ADD_MODE, Form.Mode)
         Assert.Equal(1, Form.PaneLevel)
@@ -47,7 +47,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J2_SyncObjectListFiltersTypeOneItemsAndDefaultsCodeAndName()
+    Public Sub SyncObjectListFiltersTypeOneItemsAndDefaultsCodeAndName()
         Run("open B9020", "cfl Edt5 1")
         Assert.Equal({"17"}, Form.DataTables("B9_SyncObject").Data.Select(Function(r) CStr(r("Code"))))
         Run("cfl Edt5 1 17")
@@ -58,7 +58,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J3_ConnectionListsFollowTheTargetType()
+    Public Sub ConnectionListsFollowTheTargetType()
         AddConnection("SRC", "SRC1")
         Run("open B9020", "cfl Edt3 """" SRC", "cfl Edt20 """" SRC")
         Assert.Equal({"SRC", "Name SRC", "SRC", "Name SRC"}, {Field("@B9020", "U_SrcConnCode"), Uds("SrcConnNam"), Field("@B9021", "U_TrgtConnCode"), Uds("TrgtConnNa")})
@@ -69,7 +69,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J4_LoadPropertiesRefusesWithoutSourceOrObject()
+    Public Sub LoadPropertiesRefusesWithoutSourceOrObject()
         AddConnection("SRC", "SRC1")
         Run("open B9020", "press Btn1")
         Assert.Equal("[Error] 请先设置源连接", Status())
@@ -80,7 +80,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J4_LoadPropertiesWalksTheSchemaIntoTheTree()
+    Public Sub LoadPropertiesWalksTheSchemaIntoTheTree()
         SaveTask()
         Run("press Btn1")
         Assert.Equal(boUIExt.BoFormMode.fm_UPDATE_MODE, Form.Mode)
@@ -96,7 +96,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J4_UdoCodeLoadsThroughTheGeneralService()
+    Public Sub UdoCodeLoadsThroughTheGeneralService()
         AddConnection("SRC", "SRC1")
         WriteSchema("B9040", "<element name=""QueryParams""><complexType><all><element name=""Code""/></all></complexType></element><element name=""B9040""/>")
         Run("open B9020", "cfl Edt3 """" SRC", "cfl Edt5 """" B9040", "press Btn1")
@@ -105,7 +105,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J5_TickSpreadsToChildrenAndMetadataStaysTicked()
+    Public Sub TickSpreadsToChildrenAndMetadataStaysTicked()
         SaveTask()
         Run("press Btn1", "press 1")
         Assert.Equal(boUIExt.BoFormMode.fm_OK_MODE, Form.Mode)
@@ -119,7 +119,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J6_AdvancedRulesAddRowsWithDefaultsOnlyWhileOn()
+    Public Sub AdvancedRulesAddRowsWithDefaultsOnlyWhileOn()
         Run("open B9020", "menu 1292")
         Assert.Equal(1, Matrix().VisualRowCount)
         Assert.Contains("[cancelled] RowAdd Mtx1", Printed.ToString())
@@ -135,7 +135,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J6_RuleLinesSavedWithOwnColumnsAfterReopening()
+    Public Sub RuleLinesSavedWithOwnColumnsAfterReopening()
         SaveTask()
         AddConnection("TGT2", "TGT2")
         Run("press Chx4", "menu 1292", "cfl Mtx1 C2 2 """" TGT2", "press 1", "menu 1281", "type Edt1 2", "press 1")
@@ -145,7 +145,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J7_RuleMatrixCellsFollowTheRowType()
+    Public Sub RuleMatrixCellsFollowTheRowType()
         AddConnection("C1", "C1")
         AddConnection("C2", "C2")
         Run("open B9020", "press Chx4", "dbl Mtx1 C4 1")
@@ -164,7 +164,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J8_SqlCheckboxesInsertTheTemplateAndShowThePicker()
+    Public Sub SqlCheckboxesInsertTheTemplateAndShowThePicker()
         Run("open B9020", "cfl Edt5 """" 2", "press Chx6")
         Assert.Equal("delete t10" & vbCrLf & "from #Result t10" & vbCrLf & vbTab & "inner join OCRD t11 on t10.EnKeyVals = t11.CardCode" & vbCrLf & "where 1 = 0", Field("@B9021", "U_AddSQL"))
         Assert.True(Form.GetItem("Btn2").Visible)
@@ -176,7 +176,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J9_OkRefusesAnEmptyTargetAndWritesOneTickRowPerLeaf()
+    Public Sub OkRefusesAnEmptyTargetAndWritesOneTickRowPerLeaf()
         SaveTask()
         Run("menu 1282", "cfl Edt5 """" 2", "type Edt1 T2", "press 1")
         Assert.Equal("[Error] 目标链接不能为空", Status())
@@ -188,7 +188,7 @@ Public Class SyncTaskTests
     End Sub
 
     <Fact>
-    Public Sub J10_FindRestoresNamesAndTicksAndOkKeepsThem()
+    Public Sub FindRestoresNamesAndTicksAndOkKeepsThem()
         SaveTask()
         Run("press Btn1")
         Run("tick Atx1 " & Node("OCRD") & " 1 1", "press 1", "menu 1281", "type Edt1 2", "press 1")

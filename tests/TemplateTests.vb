@@ -1,7 +1,7 @@
 Imports StandIn
 Imports Xunit
 
-''' <summary>Start (J0), object groups, the load-object dialog and templates: J19 to J25.</summary>
+''' <summary>Start, object groups, the load-object dialog and templates.</summary>
 Public Class TemplateTests
     Inherits HostTest
 
@@ -10,7 +10,7 @@ Public Class TemplateTests
     End Function
 
     <Fact>
-    Public Sub J0_StartFindsTheFormsAndReadiesTheDatabaseAndSolution()
+    Public Sub StartFindsTheFormsAndReadiesTheDatabaseAndSolution()
         Assert.Equal({"B9020", "B9021", "B9022", "B9030", "B9031", "B9040", "B9050"}, Host.FormTypes.Keys.OrderBy(Function(k) k))
         Assert.Empty(Sql(Settings.CompanyDB, "select * from [$B9010]").Rows)
         Assert.Equal(4, boUIExt.Solutions.Current(0).CoreObjects.GetItem(boUIExt.BoCoreObjectType.cot_TableDefinitions, "B9051").GetDAG(boUIExt.BoArrayOffset.ao_EndWith1).RowCount)
@@ -20,7 +20,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J19_GroupRowsStartActiveAndTheGroupIsSavedAndFound()
+    Public Sub GroupRowsStartActiveAndTheGroupIsSavedAndFound()
         AddConnection("C1", "C1")
         AddConnection("C2", "C2")
         Run("open B9030", "type Edt1 G1", "type Edt2 Group", "menu 1292", "cfl Mtx1 C1 1 """" C1 C2")
@@ -33,7 +33,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J20_LoadObjectDialogConfirmsOnlyWithConnectionAndObject()
+    Public Sub LoadObjectDialogConfirmsOnlyWithConnectionAndObject()
         Run("open B9031", "press Btn1")
         Assert.Equal("[Error] 连接不能为空", Status())
         Run("type Edt1 C1", "press Btn1")
@@ -48,7 +48,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J21_TemplateStartsActiveWithActiveRows()
+    Public Sub TemplateStartsActiveWithActiveRows()
         Run("open B9040")
         Assert.Equal("Y", Field("@B9040", "U_Status"))
         Run("menu 1292", "menu 1292")
@@ -56,7 +56,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J22_UpAndDownMoveTheSelectedRow()
+    Public Sub UpAndDownMoveTheSelectedRow()
         Run("open B9040", "menu 1292", "menu 1292", "menu 1292", "type Mtx1 C1 1 A", "type Mtx1 C1 2 B", "type Mtx1 C1 3 C")
         Dim loOrder = Function() String.Join(",", Enumerable.Range(1, Matrix().VisualRowCount).Select(Function(r) Matrix().GetValue("C0", r) & Matrix().GetValue("C1", r)))
         Run("press Btn2")
@@ -72,7 +72,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J23_TradeTemplateOpensOnPaneZeroWithTheConnections()
+    Public Sub TradeTemplateOpensOnPaneZeroWithTheConnections()
         AddConnection("C1", "C1")
         Run("open B9050")
         Assert.Equal({"0", "Y", "1"}, {Form.PaneLevel.ToString(), Field("@B9050", "U_Status"), Field("@B9050", "U_TrgtConnType")})
@@ -81,7 +81,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J24_TradeTypeSetsNamePaneCaptionsAndObjectCodes()
+    Public Sub TradeTypeSetsNamePaneCaptionsAndObjectCodes()
         Run("open B9050", "type Edt2 Mine", "choose Cbx2 20")
         Assert.Equal({"Mine", "20", "采购供应商", "销售客户", "销售仓库", "S", "C", "22", "17"},
                      {Field("@B9050", "Name"), Form.PaneLevel.ToString(), Caption("Stt12"), Caption("Stt13"), Caption("Stt19"), Uds("SrcCardTyp"), Uds("TrgtCardTy"), Field("@B9050", "U_SrcObjCode"), Field("@B9050", "U_TrgtObjCode")})
@@ -96,7 +96,7 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
-    Public Sub J25_CustomFilterEditableOnlyWhileTickedAndReplayedOnLoad()
+    Public Sub CustomFilterEditableOnlyWhileTickedAndReplayedOnLoad()
         Run("open B9050", "type Edt1 X", "choose Cbx2 11", "press Chx1")
         Assert.True(Form.GetItem("Edte1").Editable)
         Run("press 1", "menu 1281")
