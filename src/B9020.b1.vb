@@ -262,15 +262,15 @@ Partial Public NotInheritable Class B9020
                     Dim lsLineKey As String = GetLineKey(lsKey)
                     Dim lsAction As String = GetAction(lsKey)
 
-                    For Each i In ldicPropertyMapping
-                        If Not i.Value Then
+                    For Each kvpNode In ldicPropertyMapping
+                        If Not kvpNode.Value Then
                             Continue For
                         End If
 
                         ioDbds_B9023.InsertRecord(ioDbds_B9023.Size, True)
                         ioDbds_B9023.SetValue("U_LineKey", lsLineKey)
                         ioDbds_B9023.SetValue("U_Action", lsAction)
-                        ioDbds_B9023.SetValue("U_NodeKey", i.Key)
+                        ioDbds_B9023.SetValue("U_NodeKey", kvpNode.Key)
                         ioDbds_B9023.SetValue("U_Select", "Y")
                     Next
                 Next

@@ -345,32 +345,32 @@ Partial Public NotInheritable Class B9020
             Next
 
             Dim lsAdvRule As String = ioDbds_B9020.GetValue("U_AdvanceRule", 0)
-            For lnConnType = 0 To ioDbds_B9021.Size - 1
-                If lnConnType > 0 AndAlso lsAdvRule <> "Y" Then
+            For lnLineIdx = 0 To ioDbds_B9021.Size - 1
+                If lnLineIdx > 0 AndAlso lsAdvRule <> "Y" Then
                     Continue For
                 End If
 
-                Dim lsLineKey As String = ioDbds_B9021.GetValue("U_TrgtConnCode", lnConnType)
-                If String.IsNullOrEmpty(lsLineKey) Then
+                Dim lsTrgtConnCode As String = ioDbds_B9021.GetValue("U_TrgtConnCode", lnLineIdx)
+                If String.IsNullOrEmpty(lsTrgtConnCode) Then
                     Continue For
                 End If
 
-                Dim lsLineDPK As String = ioDbds_B9021.GetValue("U_LineKey", lnConnType)
+                Dim lsLineKey As String = ioDbds_B9021.GetValue("U_LineKey", lnLineIdx)
                 ' A generated key is used for the column only and is not written back to @B9021.
-                If String.IsNullOrEmpty(lsLineDPK) Then
-                    lsLineDPK = System.Guid.NewGuid.ToString
+                If String.IsNullOrEmpty(lsLineKey) Then
+                    lsLineKey = System.Guid.NewGuid.ToString
                 End If
 
                 '增加一列
                 loColumn = loGrid.Columns.Add(Nothing)
 
                 With loColumn
-                    .Key = String.Format("D_A_{0}", lsLineDPK)
-                    .LevelKey = lsLineDPK
+                    .Key = String.Format("D_A_{0}", lsLineKey)
+                    .LevelKey = lsLineKey
                     .AllowDragging = False
                     .AllowSort = False
                     .Alignment = EXGRIDLib.AlignmentEnum.CenterAlignment
-                    .HTMLCaption = String.Format("添加 <r>连接:<b>{0}</b>", lsLineKey)
+                    .HTMLCaption = String.Format("添加 <r>连接:<b>{0}</b>", lsTrgtConnCode)
                     .FilterType = EXGRIDLib.FilterTypeEnum.exCheck
                     .DisplayFilterButton = True
 
@@ -383,8 +383,8 @@ Partial Public NotInheritable Class B9020
                 loColumn = loGrid.Columns.Add("更新")
 
                 With loColumn
-                    .Key = String.Format("D_U_{0}", lsLineDPK)
-                    .LevelKey = lsLineDPK
+                    .Key = String.Format("D_U_{0}", lsLineKey)
+                    .LevelKey = lsLineKey
                     .AllowDragging = False
                     .AllowSort = False
                     .Alignment = EXGRIDLib.AlignmentEnum.CenterAlignment
@@ -471,13 +471,13 @@ Partial Public NotInheritable Class B9020
                 lsTrgtConnType = "1"
             End If
 
-            For loIdx As Integer = StartRow To StartRow + RowCount - 1
-                ioDbds_B9021.Offset = loIdx - 1
+            For lnIdx As Integer = StartRow To StartRow + RowCount - 1
+                ioDbds_B9021.Offset = lnIdx - 1
                 ioDbds_B9021.SetValue("U_TrgtConnType", lsTrgtConnType)
                 ioDbds_B9021.SetValue("U_Add", "Y")
                 ioDbds_B9021.SetValue("U_Update", "N")
                 ioDbds_B9021.SetValue("U_LineKey", System.Guid.NewGuid.ToString)
-                ioMtx1_AdvanceRule.SetLineData(loIdx)
+                ioMtx1_AdvanceRule.SetLineData(lnIdx)
             Next
         End If
     End Sub
@@ -550,10 +550,10 @@ Partial Public NotInheritable Class B9020
             Dim lsTrgtConnType As String = ioDbds_B9021.GetValue("U_TrgtConnType", pVal.Row - 1)
             ' After a multi-select CFL the rows after the first inherit the picked row's target
             ' type. For example, FirstAffectRow 2 with 3 rows updates rows 3 and 4.
-            For loIdx As Integer = pVal.FirstAffectRow + 1 To pVal.FirstAffectRow + pVal.AffectsRowCount - 1
-                ioDbds_B9021.Offset = loIdx - 1
+            For lnIdx As Integer = pVal.FirstAffectRow + 1 To pVal.FirstAffectRow + pVal.AffectsRowCount - 1
+                ioDbds_B9021.Offset = lnIdx - 1
                 ioDbds_B9021.SetValue("U_TrgtConnType", lsTrgtConnType)
-                ioMtx1_AdvanceRule.SetLineData(loIdx)
+                ioMtx1_AdvanceRule.SetLineData(lnIdx)
             Next
         End If
     End Sub
