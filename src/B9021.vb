@@ -127,7 +127,6 @@ Public NotInheritable Class B9021
         Dim liCount As Integer = 0
         Dim lsInsertSQL As String = "insert into [$B9010](TempType, TempCode, TempLine, ObjCode, SrcConnCode, TrgtConnCode, EnKeyVals, Action, CreateTime) values "
         Dim lsSQL As String
-        Dim lsExistSQL As String = ""
 
         Dim lsSrcConnStr As String
         Dim ldtSql As boUIExt.DataTable
@@ -180,7 +179,6 @@ Public NotInheritable Class B9021
         Try
             ldtSql.ExecuteQuery(lsInsertSQL)
         Finally
-            ' Runs whether or not the insert succeeds.
             ldtSql.Clear()
         End Try
 
@@ -194,10 +192,10 @@ Public NotInheritable Class B9021
 
             lsSQL = "insert into [$B9021] (Id, TempCode, TempLine) values (@Id, @TempCode, @TempLine)"
             lsSrcConnStr = CStr(ioDt_SyncData.GetValue("SrcConnStr"))
-            Using liDbWrapper = New SqlConnection(lsSrcConnStr)
+            Using loSrcConnection = New SqlConnection(lsSrcConnStr)
                 ' Opens one connection per selected row, because each row may come from a
                 ' different source database.
-                liDbWrapper.Execute(lsSQL, New With {
+                loSrcConnection.Execute(lsSQL, New With {
                                         .Id = ioDt_SyncData.GetValue("ObjLogId"),
                                         .TempCode = ioDt_SyncData.GetValue("TempCode"),
                                         .TempLine = ioDt_SyncData.GetValue("TempLine")})
@@ -260,8 +258,6 @@ Public NotInheritable Class B9021
                 Try
                     ldtSql.ExecuteQuery(lsTemplateSQL)
 
-                    Dim lstSQL = New List(Of String)
-
                     For liLoop = 0 To ldtSql.Rows.Count - 1
                         ldtSql.Rows.Offset = liLoop
 
@@ -293,15 +289,15 @@ Public NotInheritable Class B9021
                                                       lsExtendSQL)
                         End If
 
-                        Using liDbWrapper = New SqlConnection(lsSrcConnStr)
-                            Dim liDataReader = liDbWrapper.ExecuteReader(lsSrcSQL)
-                            While liDataReader.Read()
+                        Using loSrcConnection = New SqlConnection(lsSrcConnStr)
+                            Dim loDataReader = loSrcConnection.ExecuteReader(lsSrcSQL)
+                            While loDataReader.Read()
                                 ioDt_SyncData.Rows.Add(1, True)
                                 ' A 1-based running number across all templates, not the source
                                 ' LineId.
                                 ioDt_SyncData.SetValue("LineId", ioDt_SyncData.Rows.Count)
-                                ioDt_SyncData.SetValue("Code", liDataReader.Item("EnKeyVals"))
-                                ioDt_SyncData.SetValue("Name", liDataReader.Item("EnKeyVals"))
+                                ioDt_SyncData.SetValue("Code", loDataReader.Item("EnKeyVals"))
+                                ioDt_SyncData.SetValue("Name", loDataReader.Item("EnKeyVals"))
                                 ioDt_SyncData.SetValue("SrcConn", lsSrcConn)
                                 ioDt_SyncData.SetValue("TrgtConn", lsTrgtConn)
                                 ioDt_SyncData.SetValue("TempCode", ldtSql.GetValue("Code"))
@@ -309,7 +305,7 @@ Public NotInheritable Class B9021
                                 ' The log Id and source connection string are kept on the row so
                                 ' queueing can mark the source record without requesting the
                                 ' templates again.
-                                ioDt_SyncData.SetValue("ObjLogId", liDataReader.Item("Id"))
+                                ioDt_SyncData.SetValue("ObjLogId", loDataReader.Item("Id"))
                                 ioDt_SyncData.SetValue("SrcConnStr", lsSrcConnStr)
                             End While
                         End Using
