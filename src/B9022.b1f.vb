@@ -20,7 +20,7 @@ Public NotInheritable Class B9022 : Inherits FormExt
     Private WithEvents ioBtn1_Search As Button
     Private WithEvents ioCbx1_TempType As ComboBox
     Private WithEvents ioChx1_Add As CheckBox
-    Private WithEvents ioChx2_Udpate As CheckBox
+    Private WithEvents ioChx2_Update As CheckBox
     Private WithEvents ioChx3_Success As CheckBox
     Private WithEvents ioChx4_Failure As CheckBox
     Private WithEvents ioEdt1_ObjTplCode As EditText
@@ -43,7 +43,7 @@ Public NotInheritable Class B9022 : Inherits FormExt
         ioBtn1_Search = GetItemSpecific("Btn1")
         ioCbx1_TempType = GetItemSpecific("Cbx1")
         ioChx1_Add = GetItemSpecific("Chx1")
-        ioChx2_Udpate = GetItemSpecific("Chx2")
+        ioChx2_Update = GetItemSpecific("Chx2")
         ioChx3_Success = GetItemSpecific("Chx3")
         ioChx4_Failure = GetItemSpecific("Chx4")
         ioEdt1_ObjTplCode = GetItemSpecific("Edt1")
@@ -138,12 +138,12 @@ Public NotInheritable Class B9022 : Inherits FormExt
 
             ' This shared table is cleared in Finally so it keeps no rows even when the query
             ' throws.
-            Dim ioDt_Temp As DataTable = GetDataTable("B9_Sql")
+            Dim ldtSql As DataTable = GetDataTable("B9_Sql")
             Try
-                ioDt_Temp.ExecuteQuery(sqlString)
-                ioDt_Result.CopyFrom(ioDt_Temp)
+                ldtSql.ExecuteQuery(sqlString)
+                ioDt_Result.CopyFrom(ldtSql)
             Finally
-                ioDt_Temp.Clear()
+                ldtSql.Clear()
             End Try
 
             MyForm.FreezeForm(Sub()
