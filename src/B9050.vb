@@ -149,23 +149,23 @@ Public NotInheritable Class B9050
         End If
 
         ''from,to
-        Dim id, sid, tid As String
+        Dim memo, srcObjCode, trgtObjCode As String
         Dim rcDag As CoreDAG = MyForm.Solution.CoreObjects.GetItem(BoCoreObjectType.cot_TableDefinitions, "B9051") _
             .GetDAG(BoArrayOffset.ao_EndWith1)
 
-        sid = String.Empty
-        tid = String.Empty
+        srcObjCode = String.Empty
+        trgtObjCode = String.Empty
         ' There is no early exit, so when several rows match, the last one with a valid memo wins.
         For i As Integer = 0 To rcDag.RowCount - 1
             If rcDag.GetValue("U_Value", i) = pane.ToString() Then
                 ' The memo must hold exactly two comma-separated parts, e.g. "X,Y" gives source
-                ' "X" and target "Y". Any other shape leaves sid and tid empty.
-                id = rcDag.GetValue("U_Memo", i)
-                If Not String.IsNullOrEmpty(id) Then
-                    Dim ids = id.Split(","c)
-                    If ids.Count = 2 Then
-                        sid = ids(0)
-                        tid = ids(1)
+                ' "X" and target "Y". Any other shape leaves srcObjCode and trgtObjCode empty.
+                memo = rcDag.GetValue("U_Memo", i)
+                If Not String.IsNullOrEmpty(memo) Then
+                    Dim memoParts = memo.Split(","c)
+                    If memoParts.Count = 2 Then
+                        srcObjCode = memoParts(0)
+                        trgtObjCode = memoParts(1)
                     End If
                 End If
             End If
@@ -173,15 +173,15 @@ Public NotInheritable Class B9050
 
         ' These checks run after the pane and captions have already changed, so a failure leaves
         ' U_SrcObjCode and U_TrgtObjCode at their old values.
-        If String.IsNullOrEmpty(sid) Then
+        If String.IsNullOrEmpty(srcObjCode) Then
             Throw New UIException("无法获取源对象代码")
         End If
-        If String.IsNullOrEmpty(tid) Then
+        If String.IsNullOrEmpty(trgtObjCode) Then
             Throw New UIException("无法获取目标对象代码")
         End If
 
-        ioDbds_B9050.SetValue("U_SrcObjCode", sid)
-        ioDbds_B9050.SetValue("U_TrgtObjCode", tid)
+        ioDbds_B9050.SetValue("U_SrcObjCode", srcObjCode)
+        ioDbds_B9050.SetValue("U_TrgtObjCode", trgtObjCode)
     End Sub
 
     Private Sub SetItemEnabled()
