@@ -60,7 +60,7 @@ Partial Public NotInheritable Class B9020
     ''' Outer key is a grid column key such as "D_A_&lt;LineKey&gt;", inner key is a node key, and
     ''' the value tells whether the node is ticked.
     ''' </summary>
-    Private WithEvents ioPropertyActionMapping As New Generic.Dictionary(Of String, Generic.Dictionary(Of String, Boolean))
+    Private ioPropertyActionMapping As New Generic.Dictionary(Of String, Generic.Dictionary(Of String, Boolean))
 #End Region
 #End Region
 

@@ -33,8 +33,6 @@ Partial Public NotInheritable Class B9020
             End If
 
             Dim loObjType As boUIExt.BoObjectType
-            Dim lsXsdSchema As String
-
 
             Try
                 MyForm.Hint("B9020", String.Format("正在读取对象 ""{0}-{1}"" 的属性", lsObjCode, ioDbds_B9020.GetValue("U_ObjName")))
@@ -59,13 +57,11 @@ Partial Public NotInheritable Class B9020
                                                                ' codes always take the first branch.
                                                                If [Enum].TryParse(Of boUIExt.BoObjectType)(lsObjCode, loObjType) Then
                                                                    '获取XSD Schema
-                                                                   lsXsdSchema = loCompany.GetBusinessObjectXmlSchema(loObjType)
-                                                                   LoadSystemObjectFromXsdString(lsXsdSchema)
+                                                                   LoadSystemObjectFromXsdString(loCompany.GetBusinessObjectXmlSchema(loObjType))
                                                                Else
                                                                    Dim loMdService As SAPbobsCOM.GeneralService = loCompany.GetCompanyService.GetGeneralService(lsObjCode)
                                                                    Dim loMdData As SAPbobsCOM.GeneralData = loMdService.GetDataInterface(SAPbobsCOM.GeneralServiceDataInterfaces.gsGeneralData)
-                                                                   lsXsdSchema = loMdData.GetXMLSchema
-                                                                   LoadSystemObjectFromXsdString(lsXsdSchema)
+                                                                   LoadSystemObjectFromXsdString(loMdData.GetXMLSchema)
                                                                End If
 
                                                                LoadTreeLeaf(Nothing, True)
@@ -203,9 +199,6 @@ Partial Public NotInheritable Class B9020
     Private Sub LoadTreeLeaf(ByVal lsFNodeKey As String, Optional ByVal lbAutoSelectAllNode As Boolean = False)
         Dim loGrid As EXGRIDLib.Grid = ioExGridTree_Properties.ExGrid
         ioExGridTree_Properties.LoadTreeLeaf(lsFNodeKey, Sub(lsNodeKey, llItem)
-                                                             Dim lsXPath As String = ioDbds_B9022.GetValue("U_XPath", ioExGridTree_Properties.GetOffset(llItem))
-
-
                                                              '取Mapping表中的值，初始化Grid
                                                              For Each lsKey In ioPropertyActionMapping.Keys
                                                                  ' Ticks are only ever set to 1 from the mapping,
@@ -402,7 +395,6 @@ Partial Public NotInheritable Class B9020
             loGrid.EndUpdate()
             loGrid.Refresh()
         End Try
-        loGrid = Nothing
     End Sub
 
     Private Sub ioChx6_EnAddSQL_On_Pressed(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles ioChx6_EnAddSQL.On_Pressed
@@ -439,14 +431,12 @@ Partial Public NotInheritable Class B9020
             ' Cancelling before the action suppresses the default double-click behaviour on the
             ' SQL edits.
             BubbleEvent = False
-        Else
         End If
     End Sub
 
     Private Sub ioEdte3_UpdateSQL_On_DoubleClick(FormUID As String, pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles ioEdte3_UpdateSQL.On_DoubleClick
         If pVal.BeforeAction Then
             BubbleEvent = False
-        Else
         End If
     End Sub
 
@@ -719,13 +709,12 @@ Partial Public NotInheritable Class B9020
     Private Function GenerateTemplateSQL() As String
         ' "where 1 = 0" makes the template delete nothing until edited. U_MainTable and U_EnKeys
         ' are inserted as they are, so empty values leave incomplete SQL.
-        Dim lsSQL As String = String.Format("delete t10" & vbCrLf & _
-                                            "from #Result t10" & vbCrLf & _
-                                            vbTab & "inner join {0} t11 on t10.EnKeyVals = t11.{1}" & vbCrLf & _
-                                            "where 1 = 0", _
-                                            ioDbds_B9020.GetValue("U_MainTable"), _
-                                            ioDbds_B9020.GetValue("U_EnKeys"))
-        Return lsSQL
+        Return String.Format("delete t10" & vbCrLf & _
+                             "from #Result t10" & vbCrLf & _
+                             vbTab & "inner join {0} t11 on t10.EnKeyVals = t11.{1}" & vbCrLf & _
+                             "where 1 = 0", _
+                             ioDbds_B9020.GetValue("U_MainTable"), _
+                             ioDbds_B9020.GetValue("U_EnKeys"))
     End Function
 
 End Class

@@ -77,9 +77,7 @@ Public NotInheritable Class B9040 : Inherits FormExt
                 Exit Sub
             End If
 
-            If pVal.BeforeAction = False Then
-                ioMtx1_ObjectTemplates.MoveSelectedRow(BoMatrixSelectedRowMoveType.mrmt_Down, "LineId")
-            End If
+            ioMtx1_ObjectTemplates.MoveSelectedRow(BoMatrixSelectedRowMoveType.mrmt_Down, "LineId")
 
         End If
     End Sub
