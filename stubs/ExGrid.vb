@@ -76,15 +76,15 @@ Namespace EXGRIDLib
         End Sub
 
         ''' <summary>Setting a state raises CellStateChanged when it changes, as a user's tick does.</summary>
-        Public Property CellState(lnItem As Integer, loColumn As Object) As Integer
+        Public Property CellState(lnItem As Integer, loIndex As Object) As Integer
             Get
-                Return ByHandle(lnItem).States.GetValueOrDefault(ioGrid.Columns.Item(loColumn))
+                Return ByHandle(lnItem).States.GetValueOrDefault(ioGrid.Columns.Item(loIndex))
             End Get
             Set(value As Integer)
-                Dim loColumn2 = ioGrid.Columns.Item(loColumn)
-                If CellState(lnItem, loColumn) = value Then Return
-                ByHandle(lnItem).States(loColumn2) = value
-                ioGrid.OnCellStateChanged(lnItem, loColumn2.Index)
+                Dim loColumn = ioGrid.Columns.Item(loIndex)
+                If CellState(lnItem, loIndex) = value Then Return
+                ByHandle(lnItem).States(loColumn) = value
+                ioGrid.OnCellStateChanged(lnItem, loColumn.Index)
             End Set
         End Property
 

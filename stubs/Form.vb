@@ -29,8 +29,8 @@ Namespace boUIExt
                 DBSources.Add(New DBDataSource(lsTable, Host.RunSql(Settings.CompanyDB, String.Format("select * from [{0}] where 1 = 0", lsTable)).Columns))
             Next
             For Each loSource In loForm.Descendants("userdatasources").Descendants("datasource")
-                Dim lsUid2 = loSource.Attribute("uid").Value
-                UserSources(lsUid2) = New UserDataSource With {.UID = lsUid2}
+                Dim lsSourceUid = loSource.Attribute("uid").Value
+                UserSources(lsSourceUid) = New UserDataSource With {.UID = lsSourceUid}
             Next
             For Each loSource In loForm.Descendants("DataTable")
                 Dim loTable As New DataTable(loSource.Attribute("Uid").Value)

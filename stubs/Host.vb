@@ -134,7 +134,7 @@ Namespace StandIn
                             Case "type" : SetValue(loForm, loItem, lsCol, lnRow, lsArg)
                             Case "choose" : Choose(loForm, loItem, lsCol, lnRow, lsArg)
                             Case "press" : Press(loForm, loItem, lsCol, lnRow)
-                            Case "dbl" : Raise2(loItem, "DoubleClick", New ItemEvent With {.ColUID = lsCol, .Row = lnRow}, Nothing)
+                            Case "dbl" : RaiseBeforeAndAfter(loItem, "DoubleClick", New ItemEvent With {.ColUID = lsCol, .Row = lnRow}, Nothing)
                             Case "cfl" : ChooseFromList(loForm, loItem, lsCol, lnRow, lsArg, w.Skip(lnNext + 1).ToList())
                             Case "select" : CType(loItem, Matrix).SelectedRow = CInt(w(2))
                             Case "sort" : Sort(CType(loItem, Matrix), w(2))
@@ -213,7 +213,7 @@ Namespace StandIn
         End Sub
 
         ''' <summary>Raises the before event, runs the action between, then the after event.</summary>
-        Private Shared Function Raise2(loItem As Item, lsKind As String, loEvent As ItemEvent, loAction As Func(Of Boolean)) As Boolean
+        Private Shared Function RaiseBeforeAndAfter(loItem As Item, lsKind As String, loEvent As ItemEvent, loAction As Func(Of Boolean)) As Boolean
             loEvent.BeforeAction = True
             If Not loItem.Raise(lsKind, loEvent) Then Return False
             If loAction IsNot Nothing AndAlso Not loAction() Then Return False
@@ -228,31 +228,31 @@ Namespace StandIn
                 Return
             End If
             Dim loEvent As New ItemEvent With {.ColUID = lsCol, .Row = lnRow, .ItemChanged = GetValue(loItem, lsCol, lnRow) <> lsValue}
-            Raise2(loItem, "ComboSelect", loEvent, Function()
-                                                       SetValue(loForm, loItem, lsCol, lnRow, lsValue)
-                                                       Return True
-                                                   End Function)
+            RaiseBeforeAndAfter(loItem, "ComboSelect", loEvent, Function()
+                                                                    SetValue(loForm, loItem, lsCol, lnRow, lsValue)
+                                                                    Return True
+                                                                End Function)
         End Sub
 
         Friend Shared Sub Press(loForm As Form, loItem As Item, lsCol As String, lnRow As Integer)
-            Raise2(loItem, "Pressed", New ItemEvent With {.ColUID = lsCol, .Row = lnRow},
-                   Function()
-                       If lsCol IsNot Nothing OrElse TypeOf loItem Is CheckBox Then
-                           Dim loBinding = BindingOf(loItem, lsCol)
-                           SetValue(loForm, loItem, lsCol, lnRow, If(GetValue(loItem, lsCol, lnRow) = loBinding.ValOn, loBinding.ValOff, loBinding.ValOn))
-                       ElseIf TypeOf loItem Is OptionBtn Then
-                           SetValue(loForm, loItem, Nothing, 0, loItem.ValOn)
-                       ElseIf TypeOf loItem Is Folder Then
-                           loItem.BoundValue = loItem.ValOn
-                           loForm.PaneLevel = CType(loItem, Folder).Pane
-                       ElseIf loItem.UniqueID = "2" Then
-                           CloseForm(loForm)
-                           Return False
-                       ElseIf loItem.UniqueID = "1" AndAlso loForm.ObjectCode <> "" Then
-                           Return RecordAction(loForm)
-                       End If
-                       Return True
-                   End Function)
+            RaiseBeforeAndAfter(loItem, "Pressed", New ItemEvent With {.ColUID = lsCol, .Row = lnRow},
+                                Function()
+                                    If lsCol IsNot Nothing OrElse TypeOf loItem Is CheckBox Then
+                                        Dim loBinding = BindingOf(loItem, lsCol)
+                                        SetValue(loForm, loItem, lsCol, lnRow, If(GetValue(loItem, lsCol, lnRow) = loBinding.ValOn, loBinding.ValOff, loBinding.ValOn))
+                                    ElseIf TypeOf loItem Is OptionBtn Then
+                                        SetValue(loForm, loItem, Nothing, 0, loItem.ValOn)
+                                    ElseIf TypeOf loItem Is Folder Then
+                                        loItem.BoundValue = loItem.ValOn
+                                        loForm.PaneLevel = CType(loItem, Folder).Pane
+                                    ElseIf loItem.UniqueID = "2" Then
+                                        CloseForm(loForm)
+                                        Return False
+                                    ElseIf loItem.UniqueID = "1" AndAlso loForm.ObjectCode <> "" Then
+                                        Return RecordAction(loForm)
+                                    End If
+                                    Return True
+                                End Function)
         End Sub
 
         ''' <summary>Button 1 of a UDO form: add, update or find the record.</summary>
@@ -339,14 +339,14 @@ Namespace StandIn
                             Dim lsValue = If(r.GetValueOrDefault(lsCol), "")
                             Return If(lbNumeric, CType(CDbl(lsValue), IComparable), lsValue)
                         End Function
-            Raise2(loMatrix, "Sort", New ItemEvent With {.ColUID = lsCol},
-                   Function()
-                       Dim loSorted = If(isSortKey = lsCol, loMatrix.Rows.OrderByDescending(loKey), loMatrix.Rows.OrderBy(loKey)).ToList()
-                       isSortKey = If(isSortKey = lsCol, Nothing, lsCol)
-                       loMatrix.Rows.Clear()
-                       loMatrix.Rows.AddRange(loSorted)
-                       Return True
-                   End Function)
+            RaiseBeforeAndAfter(loMatrix, "Sort", New ItemEvent With {.ColUID = lsCol},
+                                Function()
+                                    Dim loSorted = If(isSortKey = lsCol, loMatrix.Rows.OrderByDescending(loKey), loMatrix.Rows.OrderBy(loKey)).ToList()
+                                    isSortKey = If(isSortKey = lsCol, Nothing, lsCol)
+                                    loMatrix.Rows.Clear()
+                                    loMatrix.Rows.AddRange(loSorted)
+                                    Return True
+                                End Function)
         End Sub
 
         ''' <summary>Opens a CFL with the typed filter, lists it and picks the rows whose Code is given.</summary>
